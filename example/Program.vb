@@ -5,7 +5,7 @@
 ''' keys, calls CreatePrint and shows the receipt file.
 ''' Usage: PrintBill &lt;store code&gt; &lt;date&gt; &lt;series&gt; &lt;number&gt; &lt;type&gt; &lt;output folder&gt;
 ''' </summary>
-Module Program
+Public Module Program
 
     Sub Main(ByVal Args() As String)
         Dim FilePath As String = Path.GetFullPath(Args(5))
