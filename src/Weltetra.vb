@@ -583,7 +583,7 @@ Public Class Weltetra
             Stage = 27
 
             Str = ""
-            ' When the discount is shown, the widths add up to 12 + 40 + 19 + 25 = 96.
+            ' With or without the discount, the widths add up to 12 + 40 + 19 + 25 = 96.
             Str = "Sale Total  "
 
             If Not BillHeader_Node.Attributes("TotalQuantity") Is Nothing AndAlso Trim(BillHeader_Node.Attributes("TotalQuantity").Value) <> "" Then
@@ -592,7 +592,7 @@ Public Class Weltetra
             If Not BillHeader_Node.Attributes("DiscountAmount") Is Nothing AndAlso Trim(BillHeader_Node.Attributes("DiscountAmount").Value) <> "" AndAlso CDbl(BillHeader_Node.Attributes("DiscountAmount").Value) <> 0 Then
                 Str = Str + "Tot Disc :".PadLeft(11) + BillHeader_Node.Attributes("DiscountAmount").Value.ToString.PadLeft(8)
             Else
-                Str = Str & "".PadRight(20)
+                Str = Str & "".PadRight(19)
             End If
 
             If Not BillHeader_Node.Attributes("BillAmount") Is Nothing AndAlso Trim(BillHeader_Node.Attributes("BillAmount").Value) <> "" Then
@@ -732,11 +732,13 @@ Public Class Weltetra
 
                 For Each line In PayArr
                     If line.Length > LineWidth Then
-                        Str = Split(line, LineWidth)
-                        If Trim(Str) <> "" Then
-                            Str = Left(Str, LineWidth).PadLeft(((LineWidth / 2) + (Left(Str, LineWidth).Length / 2)))
-                        End If
-                        SW.WriteLine(Str)
+                        ' Each wrapped line is centred on its own.
+                        For Each Str In Split(line, LineWidth).Split(New String() {vbCrLf}, StringSplitOptions.None)
+                            If Trim(Str) <> "" Then
+                                Str = Left(Str, LineWidth).PadLeft(((LineWidth / 2) + (Left(Str, LineWidth).Length / 2)))
+                            End If
+                            SW.WriteLine(Str)
+                        Next
                     Else
                         If line.Length > 0 Then
                             ' Strips the one space left by the LF replacement above.

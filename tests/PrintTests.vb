@@ -57,4 +57,24 @@ Public Class PrintTests
         Assert.Contains(Centred("Sample Retail Pvt Ltd"), Print(102, "B", 1, "Bill"))
     End Sub
 
+    <Fact>
+    Public Sub SaleTotalWithoutDiscountIs96Wide()
+        Dim SaleTotal = Print(102, "B", 1, "Bill").Single(Function(Line) Line.StartsWith("Sale Total"))
+        Assert.Equal(96, SaleTotal.Length)
+        Assert.EndsWith(" 250.00", SaleTotal)
+    End Sub
+
+    <Fact>
+    Public Sub LongTermsLinePrintsWrappedAndCentred()
+        Dim LongLine = "Exchange is allowed within seven days of purchase on producing this bill with the price tags intact, except on discounted goods."
+        File.WriteAllText(Path.Combine(Terms, "102.txt"), LongLine & vbCrLf)
+        Try
+            Dim Wrapped = Print(102, "B", 1, "Bill").Where(Function(Line) Line.Trim() <> "" AndAlso LongLine.Contains(Line.Trim())).ToArray()
+            Assert.Equal(LongLine, String.Join(" ", Wrapped.Select(Function(Line) Line.Trim())))
+            Assert.All(Wrapped, Sub(Line) Assert.Equal(Centred(Line.Trim()), Line))
+        Finally
+            File.Delete(Path.Combine(Terms, "102.txt"))
+        End Try
+    End Sub
+
 End Class
