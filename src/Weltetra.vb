@@ -104,7 +104,7 @@ Public Class Weltetra
     ''' after the loop is never empty. With width 10, "hello big world" gives "hello big" and
     ''' "world".
     ''' </summary>
-    Private Function Split(ByVal Terms As String, ByVal LineWidth As Int32) As String
+    Private Function WrapText(ByVal Terms As String, ByVal LineWidth As Int32) As String
         Dim RetStr As String = ""
         Dim StrFromTerms As String = ""
 
@@ -179,9 +179,9 @@ Public Class Weltetra
         Dim ex As Exception
         Dim sysDateTime As System.DateTime
         Dim Year As String
-        Dim LogicString As String
+        Dim SeparatorLine As String
         Dim TermMessageFile As String = ""
-        Dim PayArr() As String
+        Dim TermLines() As String
         Dim TestPrint As String = ""
         Dim A4Feed As Int16
 
@@ -201,9 +201,9 @@ Public Class Weltetra
             ParamTable.Add("BNumber", Print_TransactionNumber)
             ParamTable.Add("SCode", Print_StoreCode)
 
-            LogicString = ""
+            SeparatorLine = ""
             For lp = 1 To LineWidth
-                LogicString = LogicString & "-"
+                SeparatorLine = SeparatorLine & "-"
             Next
 
             Stage = 3
@@ -480,7 +480,7 @@ Public Class Weltetra
             TempStr1 = ""
             TempStr2 = ""
 
-            Str = LogicString
+            Str = SeparatorLine
             SW.WriteLine(Str)
 
             Str = ""
@@ -491,7 +491,7 @@ Public Class Weltetra
             SW.WriteLine(Str)
             Str = ""
 
-            Str = LogicString
+            Str = SeparatorLine
             SW.WriteLine(Str)
 
             Stage = 22
@@ -532,7 +532,7 @@ Public Class Weltetra
             Str = ""
 
             Stage = 24
-            Str = LogicString + ControlChars.CrLf
+            Str = SeparatorLine + ControlChars.CrLf
             Str = Str + "SNO "
             Str = Str & "STOCK NO".PadRight(8) + " "
             Str = Str & "PRODUCT DESCRIPTION".PadRight(25) + " "
@@ -547,7 +547,7 @@ Public Class Weltetra
             ' the 10-wide gross amount column.
             Str = Str & "AMOUNT".PadLeft(9) + ControlChars.CrLf
 
-            Str = Str + LogicString + ControlChars.CrLf
+            Str = Str + SeparatorLine + ControlChars.CrLf
 
             Stage = 25
 
@@ -573,7 +573,7 @@ Public Class Weltetra
 
             Next
             Stage = 26
-            Str = Str & LogicString
+            Str = Str & SeparatorLine
 
             SW.WriteLine(Str)
 
@@ -608,14 +608,14 @@ Public Class Weltetra
             SW.WriteLine(("ROD : ").PadLeft(87) + (String.Format("{0:F2}", BillHeader_Node.Attributes("ROD").Value)).PadLeft(9))
 
             Str = ""
-            Str = LogicString
+            Str = SeparatorLine
             SW.WriteLine(Str)
             Str = ""
 
             '22-feb-07
             SW.WriteLine(("Total Amt : ").PadLeft(87) + (String.Format("{0:F2}", BillHeader_Node.Attributes("BillAmount").Value)).PadLeft(9))
 
-            Str = LogicString
+            Str = SeparatorLine
             SW.WriteLine(Str)
 
 
@@ -630,7 +630,7 @@ Public Class Weltetra
                 Str = Str + BillHeader_Node.Attributes("SalesmanName").Value
 
                 SW.WriteLine(Str)
-                Str = LogicString
+                Str = SeparatorLine
                 SW.WriteLine(Str)
                 Str = ""
             End If
@@ -727,13 +727,13 @@ Public Class Weltetra
                     ' one entry per line, and every entry after the first starts with a space. An
                     ' LF-only file becomes one long entry that is then wrapped. A blank line
                     ' arrives as " " and still prints as an empty line.
-                    PayArr = (sr.ReadToEnd.Replace(vbLf, " ").ToString).Split(ControlChars.Cr)
+                    TermLines = (sr.ReadToEnd.Replace(vbLf, " ").ToString).Split(ControlChars.Cr)
                 End Using
 
-                For Each line In PayArr
+                For Each line In TermLines
                     If line.Length > LineWidth Then
                         ' Each wrapped line is centred on its own.
-                        For Each Str In Split(line, LineWidth).Split(New String() {vbCrLf}, StringSplitOptions.None)
+                        For Each Str In WrapText(line, LineWidth).Split(New String() {vbCrLf}, StringSplitOptions.None)
                             If Trim(Str) <> "" Then
                                 Str = Left(Str, LineWidth).PadLeft(((LineWidth / 2) + (Left(Str, LineWidth).Length / 2)))
                             End If
@@ -759,7 +759,7 @@ Public Class Weltetra
             TempStr1 = ""
             TempStr2 = ""
 
-            Str = Str + LogicString
+            Str = Str + SeparatorLine
             SW.WriteLine(Str)
 
             ' These blank lines advance the paper. Zero or a negative value adds none, and a
