@@ -19,7 +19,6 @@ Public Class Weltetra
     Private Print_Type As String
     Private Print_FilePath As String
     Private Print_Mode As String
-    Private Print_ImagePat As String
 
     Private Con As System.Data.Common.DbConnection = Nothing
     Private ParamTable As Hashtable
@@ -157,12 +156,9 @@ Public Class Weltetra
 
         ' Every fixed column width and the 87 + 9 totals layout assume 96.
         Dim LineWidth As Integer = 96
-        Dim ORStr As String = ""
-        Dim TotalPDisc As Double = 0
         Dim TotalAmt As Double = 0
         Dim Total_Disc As Double = 0
         Dim TotalQty As Double = 0
-        Dim TotalDiscount As Double = 0
 
         Dim HeaderMsg As String = ""
         Dim Header As String = ""
@@ -172,13 +168,10 @@ Public Class Weltetra
         Dim ForwardFeed4A4 As Int32
 
         Dim sb_paydetails As New System.Text.StringBuilder
-        Dim printout As String
         Dim PayList As String
         Dim line As String
         Dim lp As Int16
         Dim ex As Exception
-        Dim sysDateTime As System.DateTime
-        Dim Year As String
         Dim SeparatorLine As String
         Dim TermMessageFile As String = ""
         Dim TermLines() As String
@@ -299,9 +292,6 @@ Public Class Weltetra
 
 
             ForwardFeed = CInt(Helper.GetOptionValue4ParamKey("ForwardFeed", StoreCode, Con, Nothing))
-
-            sysDateTime = DateTime.Now
-            Year = sysDateTime.ToString("yy")
 
             Dim FileNo As String = String.Concat(Print_TransactionSeries, Print_TransactionNumber.ToString)
             Stage = 10
@@ -582,15 +572,14 @@ Public Class Weltetra
             TempStr2 = ""
             Stage = 27
 
-            Str = ""
             ' With or without the discount, the widths add up to 12 + 40 + 19 + 25 = 96.
             Str = "Sale Total  "
 
             If Not BillHeader_Node.Attributes("TotalQuantity") Is Nothing AndAlso Trim(BillHeader_Node.Attributes("TotalQuantity").Value) <> "" Then
-                Str = Str + BillHeader_Node.Attributes("TotalQuantity").Value.ToString.PadLeft(40)
+                Str = Str + BillHeader_Node.Attributes("TotalQuantity").Value.PadLeft(40)
             End If
             If Not BillHeader_Node.Attributes("DiscountAmount") Is Nothing AndAlso Trim(BillHeader_Node.Attributes("DiscountAmount").Value) <> "" AndAlso CDbl(BillHeader_Node.Attributes("DiscountAmount").Value) <> 0 Then
-                Str = Str + "Tot Disc :".PadLeft(11) + BillHeader_Node.Attributes("DiscountAmount").Value.ToString.PadLeft(8)
+                Str = Str + "Tot Disc :".PadLeft(11) + BillHeader_Node.Attributes("DiscountAmount").Value.PadLeft(8)
             Else
                 Str = Str & "".PadRight(19)
             End If
@@ -607,7 +596,6 @@ Public Class Weltetra
             ' 87 + 9 = 96 puts it under the AMOUNT column.
             SW.WriteLine(("ROD : ").PadLeft(87) + (String.Format("{0:F2}", BillHeader_Node.Attributes("ROD").Value)).PadLeft(9))
 
-            Str = ""
             Str = SeparatorLine
             SW.WriteLine(Str)
             Str = ""
@@ -619,8 +607,6 @@ Public Class Weltetra
             SW.WriteLine(Str)
 
 
-            Str = ""
-            Str = ""
             TempStr1 = ""
             TempStr2 = ""
             Str = ""
@@ -720,14 +706,13 @@ Public Class Weltetra
 
             If TermMessageFile <> "" Then
                 Str = ""
-                printout = ""
 
                 Using sr As New IO.StreamReader(TermMessageFile)
                     ' LF becomes a space and the text is split on CR. A CRLF file therefore gives
                     ' one entry per line, and every entry after the first starts with a space. An
                     ' LF-only file becomes one long entry that is then wrapped. A blank line
                     ' arrives as " " and still prints as an empty line.
-                    TermLines = (sr.ReadToEnd.Replace(vbLf, " ").ToString).Split(ControlChars.Cr)
+                    TermLines = sr.ReadToEnd.Replace(vbLf, " ").Split(ControlChars.Cr)
                 End Using
 
                 For Each line In TermLines
@@ -783,8 +768,6 @@ Public Class Weltetra
             ' buffer into FS. If a step fails after the file is created, the text written so far
             ' is still flushed and a partial receipt file is left.
             If Not SW Is Nothing Then SW.Close()
-            If Not SW Is Nothing Then SW.Close()
-            If Not FS Is Nothing Then FS.Close()
             If Not FS Is Nothing Then FS.Close()
         End Try
     End Function
