@@ -150,7 +150,7 @@ Public Class Weltetra
         Dim Str As String
         Dim StoreInfo_Node As XmlNode
 
-        Dim Stage As Double = 0
+        Dim Stage As Integer = 0
         Dim FS As System.IO.FileStream = Nothing
         Dim SW As System.IO.StreamWriter = Nothing
 
